@@ -37,6 +37,10 @@ Module Main
     Dim Help As Boolean
     Dim AboutFlag As Boolean
 
+    Sub Main()
+        RunHost()
+    End Sub
+
     <STAThread()> _
     Sub RunHost()
         res = New ResourceManager("DotNetScriptingHost.dsh", Assembly.GetExecutingAssembly)
@@ -334,5 +338,36 @@ Module Main
         out("//HTTP")
         out(res.GetString("Help_HTTP"))
     End Sub
+
+    Sub out(ByVal s As String)
+        If silent = False Then Console.WriteLine(s)
+    End Sub
+
+    Sub outheader()
+        out("DOTNET Scripting Host (DSH) " & Assembly.GetExecutingAssembly.GetName.Version.ToString)
+    End Sub
+
+    Sub about()
+        out(res.GetString("About"))
+    End Sub
+
+    Function normal(ByVal s As String) As String
+        Return Trim(Replace(Replace(Replace(s, vbCr, ""), vbLf, ""), vbTab, ""))
+    End Function
+
+    Sub SetIfAtt(ByRef var As String, ByVal el As XmlElement, ByVal att As String)
+        If el.HasAttribute(att) Then var = el.GetAttribute(att)
+    End Sub
+
+    Sub SetIfAtt(ByRef var As String, ByVal doc As XmlDocument, ByVal xpath As String, ByVal att As String)
+        Dim el As XmlElement = doc.SelectSingleNode(xpath)
+        If Not el Is Nothing Then SetIfAtt(var, el, att)
+    End Sub
+
+    Function AttYesNo(ByVal doc As XmlDocument, ByVal xpath As String, ByVal att As String) As Boolean
+        Dim s As String = ""
+        SetIfAtt(s, doc, xpath, att)
+        Return LCase(s) = "yes"
+    End Function
 
 End Module
