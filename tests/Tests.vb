@@ -47,6 +47,9 @@ Public Class Scripts
     End Sub
 End Module</script></dsh>)
         Assert.Matches("ERROR: bad\r?\n\(3\): .*Foo", Run("broken.xml"))
+        Doc("nolanguage.xml", <dsh><script name="nolang">Module Main
+End Module</script></dsh>)
+        Assert.Contains("ERROR: nolang: There is no CodeDom provider", Run("nolanguage.xml"))
     End Sub
 
     <Fact> Sub ScriptExceptionEndsInError()

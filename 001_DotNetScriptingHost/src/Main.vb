@@ -190,7 +190,7 @@ Module Main
 
             'set script properties
             s.SourceCode = el.FirstChild.Value
-            s.Language = UCase(el.Attributes("language").InnerText)
+            s.Language = UCase(el.GetAttribute("language"))
             SetIfAtt(s.Name, el, "name")
             SetIfAtt(s.startType, el, "startClass")
 
@@ -265,8 +265,8 @@ Module Main
                         SuccessGUI = True
 
                     Case "//SERVER"
-                        ServerPort = arg
-                        If arg = 0 Then errorstr = res.GetString("ErrorServerPort")
+                        Integer.TryParse(arg, ServerPort)
+                        If ServerPort = 0 Then errorstr = res.GetString("ErrorServerPort")
 
                     Case "//OUT"
                         savedir = arg
@@ -276,8 +276,8 @@ Module Main
                         ClientComputer = arg
                         If arg = "" Then errorstr = res.GetString("ErrorComputer")
                     Case "//PORT"
-                        ClientPort = arg
-                        If arg = 0 Then errorstr = res.GetString("ErrorClientPort")
+                        Integer.TryParse(arg, ClientPort)
+                        If ClientPort = 0 Then errorstr = res.GetString("ErrorClientPort")
                     Case Else
                         If datei = "" And Not i.StartsWith("/") Then
                             datei = i

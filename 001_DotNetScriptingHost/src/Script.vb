@@ -22,7 +22,13 @@ Public Class Script
         p.GenerateInMemory = (SaveDir = "")
         If SaveDir <> "" Then p.OutputAssembly = Path.Combine(SaveDir, Name & ".dll")
 
-        Dim r As CompilerResults = CodeDomProvider.CreateProvider(Language).CompileAssemblyFromSource(p, SourceCode)
+        Dim provider As CodeDomProvider
+        Try
+            provider = CodeDomProvider.CreateProvider(Language)
+        Catch e As Exception
+            FatalError(Name & ": " & e.Message)
+        End Try
+        Dim r As CompilerResults = provider.CompileAssemblyFromSource(p, SourceCode)
         If r.Errors.HasErrors Then
             Dim s As String = Name
             For Each e As CompilerError In r.Errors
