@@ -37,12 +37,8 @@ Module Main
     Dim Help As Boolean
     Dim AboutFlag As Boolean
 
-    Sub Main()
-        RunHost()
-    End Sub
-
     <STAThread()> _
-    Sub RunHost()
+    Sub Main()
         res = New ResourceManager("DotNetScriptingHost.dsh", Assembly.GetExecutingAssembly)
 
         Dim doc As New XmlDocument
