@@ -41,7 +41,6 @@ Module Main
     Sub Main()
         res = New ResourceManager("DotNetScriptingHost.dsh", Assembly.GetExecutingAssembly)
 
-        Dim doc As New XmlDocument
         Dim err As String
 
         'parse parameters
@@ -141,7 +140,7 @@ Module Main
 
         'search for references
         For Each elem In doc.SelectNodes("*/references/assembly")
-            If verbose = True Then out(res.GetString("AddingReferences") & ": " & normal((elem.InnerText)))
+            If verbose = True Then out(res.GetString("AddingReferences") & ": " & normal(elem.InnerText))
             references.Add(normal(elem.InnerText))
         Next
 

@@ -15,7 +15,7 @@ Public Class Script
     Public Filename As String
     Public SaveDir As String
 
-    Dim compiled As [Assembly]
+    Dim compiled As Assembly
 
     Public Sub compile()
         Dim p As New CompilerParameters(references.ToArray(GetType(String)))

@@ -18,7 +18,6 @@ Public Class log
             'source exists and its not our log
             System.Diagnostics.EventLog.DeleteEventSource(SOURCE, COMPUTER)
         End If
-        Dim event_log As EventLog = New EventLog()
         If System.Diagnostics.EventLog.Exists(LOGNAME) Then
             Return
         End If
@@ -49,7 +48,6 @@ Public Class log
         If LOGNAME = "" Then Return
         eventlog_newlog(LOGNAME)
 
-        Dim evlog As New EventLog(LOGNAME)
         If Not System.Diagnostics.EventLog.SourceExists(SOURCE) Then
             System.Diagnostics.EventLog.CreateEventSource(SOURCE, LOGNAME)
         End If

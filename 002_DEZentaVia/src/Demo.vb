@@ -3,8 +3,8 @@ Imports System.Reflection
 Public Class Demo
     Public Sub Hello()
         Console.WriteLine("Hello World from the .NET component! Version:" & getvers())
-        Dim assem  As Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Console.WriteLine("Assembly Location:" & assem.Location.ToString)
+        Dim assem As Assembly = Assembly.GetExecutingAssembly()
+        Console.WriteLine("Assembly Location:" & assem.Location)
         Console.WriteLine("Loaded from GAC? " & assem.GlobalAssemblyCache)
     End Sub
 
